@@ -353,9 +353,11 @@ Partial Public Class clsGeneralLedger
                     End If
 
                     'Add the distribution
-                    ReDim Preserve GetDistributionDetail_CashReceipt(GetDistributionDetail_CashReceipt.Length)
+                    Dim typLines() As cls_FMS_DistributionDetail = GetDistributionDetail_CashReceipt
+                    ReDim Preserve typLines(typLines.Length)
+                    GetDistributionDetail_CashReceipt = typLines
 
-                    GetDistributionDetail_CashReceipt(GetDistributionDetail_CashReceipt.Length - 1) = _
+                    typLines(typLines.Length - 1) = _
                         GetDistDetail(dblAmount, _
                                       typCashReceipt.ReceiptDate, _
                                       typCashReceipt.ID, _
@@ -366,7 +368,7 @@ Partial Public Class clsGeneralLedger
                                       lGL_PeriodID, _
                                       lCurrencyID)
 
-                    With GetDistributionDetail_CashReceipt(GetDistributionDetail_CashReceipt.Length - 1)
+                    With typLines(typLines.Length - 1)
                         ' Only foreign-currency lines get the receipt's rate. Lines with currency
                         ' 0 or the operating currency keep whatever GetDistDetail set.
                         If lCurrencyID > 0 And lCurrencyID <> clsCompanyInfo.GetCompanyInfo(gtypConnection).OperCurrencyID Then

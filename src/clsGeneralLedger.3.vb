@@ -187,7 +187,7 @@ Partial Public Class clsGeneralLedger
     ''' <param name="lCurrencyGLAccountID"> the account to credit/debit foreign currency rounding </param>
     ''' <param name="lCurrencyGLLocationID"> the location to credit/debit foreign currency rounding </param>
     Public Overrides Function SetForeignCurrencyRounding_GLAccountID_GLLocationID(ByRef lCurrencyGLAccountID As Long, _
-                                                                                  ByRef lCurrencyGLLocationID As Long)
+                                                                                  ByRef lCurrencyGLLocationID As Long) As Boolean
         Dim bReturnValue As Boolean = False
         Dim cMtxSearch As ClientSpecificInterface.cls_GL_MatrixSearch
 

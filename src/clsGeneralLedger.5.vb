@@ -433,14 +433,18 @@ Partial Public Class clsGeneralLedger
                         End If
                     Else
 
-                        ' Without fleet distribution the entries come straight from the
-                        ' invoice header totals (SubTotal, TotalTax, TotalExtras), not from
-                        ' the consignment, and there is no balance check on this path.
+                        ' Without fleet distribution the entries come from the invoice header
+                        ' totals (SubTotal, TotalTax, TotalExtras) and the consignment's extra
+                        ' charge lines, and there is no balance check on this path.
                         ReDim Preserve lReturnArr(lReturnArr.Length)
                         lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(.SubTotal * -1D, .DateField1, .ID, lDocTypeID, lLocationID, lAccountID,
                                                                                      lJournalHeaderID, lGL_PeriodID)
                         'Now add Costs to Distribution detail
                         GetDistribution_ConsignmentExtraCharges(typConsignment, lLocationID, lAccountID, dicDistributionDetail)
+                        For Each sDistKey As String In dicDistributionDetail.Keys
+                            ReDim Preserve lReturnArr(lReturnArr.Length)
+                            lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(dicDistributionDetail(sDistKey), .DateField1, .ID, lDocTypeID, Val(Split(sDistKey, ".")(2)), Val(Split(sDistKey, ".")(1)), lJournalHeaderID, lGL_PeriodID)
+                        Next
 
                         'Tax
                         ReDim Preserve lReturnArr(lReturnArr.Length)
@@ -449,7 +453,8 @@ Partial Public Class clsGeneralLedger
 
 
                         ' Trade debtors gets the gross. Example: SubTotal 200, TotalExtras 15
-                        ' and TotalTax 21.50 post +236.50, against -200 sales and -21.50 tax.
+                        ' and TotalTax 21.50 post +236.50, against -200 sales, -15 extra
+                        ' charges and -21.50 tax.
                         cValue = .SubTotal + .TotalExtras + .TotalTax
 
                         'Create Trade Debtor Detail

@@ -1,6 +1,5 @@
 Imports ManageParameters
 Partial Public Class clsGeneralLedger
-    Implements ClientSpecificInterface.clsGeneralLedger
 
     '******************************************************************************
     '*  Implements the client specific clsGeneralLedger.
@@ -27,7 +26,7 @@ Partial Public Class clsGeneralLedger
     Private _lRouteType_Shipping As Long = 0 'ID of shipping route type (used to determine route type for consignments)
     Private _lRouteType_Local As Long = 0 'ID of local route type (used to get local delivery note account)
 
-    Public Sub Initialise() Implements ClientSpecificInterface.clsGeneralLedger.Initialise
+    Public Overrides Sub Initialise()
 
         Try
 
