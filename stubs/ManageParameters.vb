@@ -77,7 +77,7 @@ Namespace ManageParameters
         ''' Finds a row of the group: the codes search the Code column, IsCHAR the Description,
         ''' NumField1 that field, and ID, IsNUM and Code (whose callers pass ids) the ID. A search
         ''' by ID returns the column the sort type names (Code, Description or ID); any other
-        ''' search returns the ID. Nothing found gives "".
+        ''' search returns the ID, "0" when nothing is found.
         ''' </summary>
         Public Function GetParamID(ByVal sParam As String, ByVal eSearch As SearchParam_Types, ByVal value As Object, ByVal eSort As SearchParam_SortByTypes) As String
             Dim sColumn As String = "ID"
@@ -91,7 +91,7 @@ Namespace ManageParameters
             End Select
             Dim sql = "SELECT * FROM Param WHERE Param = @p0 AND " & sColumn & "::text = @p1 ORDER BY ID"
             Dim table = clsDBConnector.Fetch(_connection, sql, sParam, CStr(value))
-            If table.Rows.Count = 0 Then Return ""
+            If table.Rows.Count = 0 Then Return If(sColumn = "ID", "", "0")
             If sColumn = "ID" Then
                 Select Case eSort
                     Case SearchParam_SortByTypes.Code, SearchParam_SortByTypes.SortByCode
