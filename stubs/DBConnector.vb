@@ -88,6 +88,10 @@ Namespace DBConnector
                     Using reader = cmd.ExecuteReader()
                         table.Load(reader)
                     End Using
+                    ' Callers write their results back into the rows, as they can in the host's.
+                    For Each column As DataColumn In table.Columns
+                        column.ReadOnly = False
+                    Next
                     Return table
                 End Using
             End Using
