@@ -71,7 +71,7 @@ End Class
 
 ''' <summary>IDs of the rows in seed.sql.</summary>
 Public Module Seed
-    Public Const YES As Long = 1
+    Public Const YES As Long = 11
     ' GL_MATRIX_NAME
     Public Const SALES_ACC As Long = 101, SALES_ACC_BY_ROUTE_TYPE As Long = 102, SALES_ACC_BY_FREIGHT_TYPE As Long = 103
     Public Const SALES_ACC_FOR_CONSOL_CONS As Long = 104, SALES_LOC As Long = 105, SALES_LOC_DEFAULT As Long = 106

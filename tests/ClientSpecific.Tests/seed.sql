@@ -4,7 +4,8 @@ TRUNCATE Param, DefaultValue, GL_Matrix, FMS_Account, FMS_GL_CostCentre, FMS_GL_
   TMS_CNCredit, TMS_CNCreditLine, TMS_Manifest, TMS_ManifestLine, TMS_ManifestFleet, Fleet, RouteHeader, WMS_Warehouse,
   CustomerOrderLine, CustomerOrderExtraCharges, StockOrderLine, StockOrderExtraCharges, WMS_ServiceChargeLine,
   WMS_ServiceCreditLine, SalesOrder, SalesOrderExtraCharge, Product, ProductCost, SalesOrderLine;
-INSERT INTO Param (ID, Param, Code, Description) VALUES (1, 'YES_NO', 'YES', 'Yes'), (2, 'YES_NO', 'NO', 'No');
+INSERT INTO Param (ID, Param, Code, Description) VALUES (11, 'YES_NO', 'YES', 'Yes'), (12, 'YES_NO', 'NO', 'No'),
+  (1, 'SALES_DIST_METHOD', 'DEFAULT_GL', 'Default GL account'), (2, 'SALES_DIST_METHOD', 'CUST_GROUP', 'Customer group');
 INSERT INTO Param (ID, Param, Code, Description) VALUES
   (101, 'GL_MATRIX_NAME', 'SALES_ACC', 'Sales'), (102, 'GL_MATRIX_NAME', 'SALES_ACC_BY_ROUTE_TYPE', 'Sales by route type'),
   (103, 'GL_MATRIX_NAME', 'SALES_ACC_BY_FREIGHT_TYPE', 'Sales by freight type'),
