@@ -1,5 +1,5 @@
 -- Demo data: one depot, one consignment with an extra charge, and the GL matrix rows it posts to.
-TRUNCATE Param, DefaultValue, GL_Matrix, TMS_Depot, TMS_Consignment, TMS_ConsignmentExtraCharge, Debtor;
+DO $$ BEGIN EXECUTE (SELECT 'TRUNCATE ' || string_agg(quote_ident(tablename), ', ') FROM pg_tables WHERE schemaname = 'public'); END $$;
 INSERT INTO Param (ID, Param, Code, Description, NumField1) VALUES
   (1, 'YES_NO', 'YES', 'Yes', 0), (2, 'YES_NO', 'NO', 'No', 0),
   (10, 'GL_MATRIX_NAME', 'SALES_ACC', 'Sales', 0), (11, 'GL_MATRIX_NAME', 'SALES_LOC', 'Sales location', 20),

@@ -1,9 +1,5 @@
 -- Test seed: emptied tables, then the parameter rows that every test shares (see Seed in HostDb.vb).
-TRUNCATE Param, DefaultValue, GL_Matrix, FMS_Account, FMS_GL_CostCentre, FMS_GL_Account, FMS_BankAccount, CompanyInfo,
-  ModulesInstalled, Debtor, Creditor, TMS_Depot, TMS_Area, TMS_Consignment, TMS_ExtraCharge, TMS_ConsignmentExtraCharge,
-  TMS_CNCredit, TMS_CNCreditLine, TMS_Manifest, TMS_ManifestLine, TMS_ManifestFleet, Fleet, RouteHeader, WMS_Warehouse,
-  CustomerOrderLine, CustomerOrderExtraCharges, StockOrderLine, StockOrderExtraCharges, WMS_ServiceChargeLine,
-  WMS_ServiceCreditLine, SalesOrder, SalesOrderExtraCharge, Product, ProductCost, SalesOrderLine;
+DO $$ BEGIN EXECUTE (SELECT 'TRUNCATE ' || string_agg(quote_ident(tablename), ', ') FROM pg_tables WHERE schemaname = 'public'); END $$;
 INSERT INTO Param (ID, Param, Code, Description) VALUES (11, 'YES_NO', 'YES', 'Yes'), (12, 'YES_NO', 'NO', 'No'),
   (1, 'SALES_DIST_METHOD', 'DEFAULT_GL', 'Default GL account'), (2, 'SALES_DIST_METHOD', 'CUST_GROUP', 'Customer group');
 INSERT INTO Param (ID, Param, Code, Description) VALUES
