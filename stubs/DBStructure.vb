@@ -111,7 +111,7 @@ Namespace DBStructure
         Public CustomerID As Long
         Public BankAccountID As Long
         Public CurrencyID As Long
-        Public ExchangeRate As Decimal = 1
+        Public ExchangeRate As Decimal
         Public ReceiptDate As Date
         Public TotalAmount As Decimal
         Public UnAllocatedDiscount As Decimal
@@ -138,7 +138,7 @@ Namespace DBStructure
         Public CreditorID As Long
         Public BankAccountID As Long
         Public CurrencyID As Long
-        Public ExchangeRate As Decimal = 1
+        Public ExchangeRate As Decimal
         Public PaymentDate As Date
         Public Details As New List(Of cls_FMS_CreditorPaymentsLines)
         Public Adjustments As New List(Of cls_PaymentAdjustments)
@@ -238,7 +238,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_TMS_CNCredit
-        Public ID As Long
         Public SubTotal As Decimal
         Public Tax As Decimal
         Public CreditLines As cls_TMS_CNCreditLine() = {}
@@ -264,7 +263,6 @@ Namespace DBStructure
 #Region "Depots, manifests, fleets and routes"
 
     Public Class cls_TMS_Depot
-        Public ID As Long
         Public Code As String = ""
     End Class
 
@@ -285,7 +283,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_TMS_Manifest
-        Public ID As Long
         Public TruckID As Long
         Public RouteCodeID As Long
     End Class
@@ -315,7 +312,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_Fleet
-        Public ID As Long
         Public FleetNo As String = ""
         Public RegistrationNo As String = ""
         Public GL_CostCentreID As Long
@@ -328,7 +324,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_RouteHeader
-        Public ID As Long
         Public TotalKm As Decimal
     End Class
 
@@ -373,7 +368,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_FMS_BankAccount
-        Public ID As Long
         Public CurrencyID As Long
     End Class
 
@@ -388,7 +382,6 @@ Namespace DBStructure
 #Region "Debtors, creditors, orders, warehouses and the company"
 
     Public Class cls_DB_Debtor
-        Public ID As Long
         Public CustomGroupID As Long
     End Class
 
@@ -408,7 +401,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_Creditor
-        Public ID As Long
         Public CreditorGroupID As Long
     End Class
 
@@ -419,10 +411,9 @@ Namespace DBStructure
     End Class
 
     Public Class cls_SalesOrder
-        Public ID As Long
         Public OrderTypeID As Long
         Public CurrencyID As Long
-        Public ExchangeRate As Decimal = 1
+        Public ExchangeRate As Decimal
     End Class
 
     Public Class clsSalesOrder
@@ -432,7 +423,6 @@ Namespace DBStructure
     End Class
 
     Public Class cls_WMS_Warehouse
-        Public ID As Long
         Public Description As String = ""
     End Class
 

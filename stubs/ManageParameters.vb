@@ -37,14 +37,12 @@ Namespace ManageParameters
 
     Public Class cls_Param
         Public ID As Long
-        Public Code As String = ""
         Public Description As String = ""
         Public NumField1 As Decimal
         Public NumField2 As Decimal
         Public NumField3 As Decimal
         Public NumField4 As Decimal
         Public NumField5 As Decimal
-        Public FlagField1 As Integer
         Public FlagField2 As Integer
     End Class
 
