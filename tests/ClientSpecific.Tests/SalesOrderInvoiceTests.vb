@@ -109,15 +109,17 @@ Public Class SalesOrderInvoiceTests
     End Sub
 
     <Fact>
-    Public Sub Discounts_ByCustomerGroup()
+    Public Sub CustomerGroup_TakesItsSalesDiscountAndDebtorsAccounts()
         PrefYes("DEBTORS_INVOICE_DISTRIBUTIONS", "DISTRIB_DISCOUNT")
         PrefYes("CASH_RECEIPTS", "DISTRIB_DISCOUNT_BY_CUSTGROUP")
         Pref("SALES_ORDER", "DISTRIBUTION_METHOD", CLng(ICS_Enums.eSalesInvoiceDistMethod.SalesOrderCustGroup))
         Matrix(CUST_GROUP_SALES, 4700, 0, lType1:=T_CUST_GROUP, lID1:=55)
         Matrix(CUST_GROUP_DISCOUNT, 4950, 7, lType1:=T_CUST_GROUP, lID1:=55)
+        PrefYes("DEBTOR", "TRADEDEBTOR_BY_CUSTGROUP")
+        Matrix(TRADE_DEBTORS_BY_CUSTGROUP, 1110, 8, lType1:=T_CUST_GROUP, lID1:=55)
         Exec("UPDATE SalesOrderLine SET LineExtension = 90, DiscountAmount = 10")
 
-        Assert.Contains("4700/12=-100.00 4950/7=10.00", Post(10, 100))
+        Assert.Equal("1110/8=100.00 1300/12=-40.00 2200/7=-10.00 4700/12=-100.00 4950/7=10.00 5100/12=40.00 5200/12=20.00 5210/12=-20.00", Post(10, 100))
     End Sub
 
     <Fact>
