@@ -20,10 +20,11 @@ Public Class SalesOrderInvoiceTests
         Exec("INSERT INTO SalesOrderLine (SalesOrderID, ProductID, LineExtension, LocalLineExtension, SOHQtyShipped, UnitPrice) VALUES (1, 901, 100, 50, 10, 10)")
     End Sub
 
-    Private Function Post(Optional ByVal decTax As Decimal = 10, Optional ByVal decTotal As Decimal = 110) As String
+    ''' <param name="ledger">a fresh instance reads changed matrix parameters anew; the host's by default</param>
+    Private Function Post(Optional ByVal decTax As Decimal = 10, Optional ByVal decTotal As Decimal = 110, Optional ByVal ledger As ClientSpecificInterface.clsGeneralLedger = Nothing) As String
         Dim inv As New cls_FMS_InvoiceHeader With {.ID = 9, .InvoiceNo = "INV-9", .CustID = 1, .NumField1 = 1, .NumField3 = 3,
             .DateField1 = #2026-12-01#, .TotalTax = decTax, .TotalAmount = decTotal}
-        Return Posted(Host.GetDistributionDetail_SalesOrderInvoice(5, 6, 7, inv))
+        Return Posted(If(ledger, Host).GetDistributionDetail_SalesOrderInvoice(5, 6, 7, inv))
     End Function
 
     <Fact>
@@ -42,16 +43,10 @@ Public Class SalesOrderInvoiceTests
 
         Exec("UPDATE Param SET NumField2 = @p0 WHERE ID = @p1", T_CUST_GROUP, SALES_PRODUCT_TYPE)
         Matrix(SALES_PRODUCT_TYPE, 4520, 0, lType1:=T_PROD_TYPE, lID1:=851, lType2:=T_CUST_GROUP, lID2:=0)
-        Assert.Contains("4520/12=-100.00", PostWith(New ClientSpecific.clsGeneralLedger))
+        Assert.Contains("4520/12=-100.00", Post(ledger:=New ClientSpecific.clsGeneralLedger))
         Matrix(SALES_PRODUCT_TYPE, 4555, 0, lType1:=T_PROD_TYPE, lID1:=851, lType2:=T_CUST_GROUP, lID2:=55)
-        Assert.Contains("4555/12=-100.00", PostWith(New ClientSpecific.clsGeneralLedger))
+        Assert.Contains("4555/12=-100.00", Post(ledger:=New ClientSpecific.clsGeneralLedger))
     End Sub
-
-    ''' <summary>Posts through a fresh instance, which reads the changed matrix parameters anew.</summary>
-    Private Function PostWith(ByVal ledger As ClientSpecificInterface.clsGeneralLedger) As String
-        Dim inv As New cls_FMS_InvoiceHeader With {.ID = 9, .CustID = 1, .NumField1 = 1, .NumField3 = 3, .DateField1 = #2026-12-01#, .TotalTax = 10, .TotalAmount = 110}
-        Return Posted(ledger.GetDistributionDetail_SalesOrderInvoice(5, 6, 7, inv))
-    End Function
 
     <Fact>
     Public Sub SalesAccount_FirstFlaggedProductTypeServesEveryLine()
