@@ -45,11 +45,11 @@ Namespace DBConnector
             _connection = connection
         End Sub
 
-        ''' <summary>Runs SQL Server flavoured SQL after bridging it; Nothing when it fails.</summary>
-        Public Function GetDataSet(ByVal sSQL As String) As DataSet
+        ''' <summary>Runs SQL Server flavoured SQL after bridging it, values bound as @p0, ...; Nothing when it fails.</summary>
+        Public Function GetDataSet(ByVal sSQL As String, ParamArray values() As Object) As DataSet
             Try
                 Dim ds As New DataSet
-                ds.Tables.Add(Fetch(_connection, sSQL))
+                ds.Tables.Add(Fetch(_connection, sSQL, values))
                 _lastError = Nothing
                 Return ds
             Catch ex As Exception

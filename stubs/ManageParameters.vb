@@ -57,10 +57,10 @@ Namespace ManageParameters
 
         ''' <summary>The group's rows; sFilter is a WHERE fragment written by the caller.</summary>
         Public Function GetParamDataset(ByVal sParam As String, ByVal bActiveOnly As Boolean, ByVal bSorted As Boolean, Optional ByVal sFilter As String = "") As DataSet
-            Dim sSQL = "SELECT * FROM Param WHERE Param = " & _connector.Str2SQL(sParam)
+            Dim sSQL = "SELECT * FROM Param WHERE Param = @p0"
             If bActiveOnly Then sSQL &= " AND Active = 1"
             If sFilter <> "" Then sSQL &= " AND (" & sFilter & ")"
-            Return _connector.GetDataSet(sSQL & " ORDER BY ID")
+            Return _connector.GetDataSet(sSQL & " ORDER BY ID", sParam)
         End Function
 
         Public Function GetParamClass(ByVal sParam As String, ByVal lID As Long) As cls_Param
