@@ -409,7 +409,8 @@ Partial Public Class clsGeneralLedger
                     End If
 
                     ' Fleet mode builds the array from the dictionary that
-                    ' GetDistribution_ConsignByFleet fills. Unlike the consolidated path,
+                    ' GetDistribution_ConsignByFleet fills with sales and extra charges, to
+                    ' which tax and trade debtors are added here. Unlike the consolidated path,
                     ' there is no zero-sum check before it is returned.
                     If bDistFleet Then
 
@@ -418,6 +419,8 @@ Partial Public Class clsGeneralLedger
 
                             Exit Try
                         End If
+                        dicDistributionDetail("TAX." & lTaxGLAccountID & "." & lTaxGLLocationID) = typConsignment.Tax * -1D
+                        dicDistributionDetail("TRADE_DEBTORS." & lDebtorsGLAccountID & "." & lDebtorsGLLocationID) = typConsignment.SubTotal + typConsignment.ExtraCharges + typConsignment.Tax
                         If Not IsNothing(dicDistributionDetail) Then
                             'Create distribution array from Dictionary details
 

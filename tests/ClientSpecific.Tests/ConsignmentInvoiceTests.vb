@@ -144,8 +144,8 @@ Public Class FleetSplitTests
         Exec("INSERT INTO TMS_ManifestLine (ManifestID, ConsignmentID) VALUES (1, 1), (2, 1)")
     End Sub
 
-    Private Function Post() As String
-        Dim inv As New cls_FMS_InvoiceHeader With {.ID = 9, .InvoiceNo = "INV-9", .CustID = 1, .ConsolidateInv = DBConnector.YesNoType.Yes,
+    Private Function Post(Optional ByVal eConsolidate As DBConnector.YesNoType = DBConnector.YesNoType.Yes) As String
+        Dim inv As New cls_FMS_InvoiceHeader With {.ID = 9, .InvoiceNo = "INV-9", .CustID = 1, .ConsolidateInv = eConsolidate,
             .InvoiceLines = {New cls_FMS_InvoiceLines With {.NumField1 = 1}}}
         Return Posted(Host.GetDistributionDetail_ConsInvoice(5, 6, 7, inv))
     End Function
@@ -154,9 +154,12 @@ Public Class FleetSplitTests
     Public Sub FleetSplit_SharesSalesFuelLevyAndChargesByCostCentre()
         ' Base 1000 + 50 minimum: depot 4% 42, office 30% 315, and 22% for each of fleet 1 and,
         ' on the longer route, twice fleet 2. Fuel levy 200: 1% to the depot, 33% a fleet entry.
-        ' Handling 100: 30 to head office, 70 to the last fleet.
-        Assert.Equal("1100/7=1450.00 2200/7=-100.00 4081/7=-231.00 4082/7=-462.00 4090/7=-315.00 4091/7=-42.00 " &
-                     "4182/7=-70.00 4190/7=-30.00 4281/7=-66.00 4282/7=-132.00 4291/7=-2.00", Post())
+        ' Handling 100: 30 to head office, 70 to the last fleet. An invoice that is not
+        ' consolidated posts the same lines, tax and debtors included.
+        Dim sExpected = "1100/7=1450.00 2200/7=-100.00 4081/7=-231.00 4082/7=-462.00 4090/7=-315.00 4091/7=-42.00 " &
+                        "4182/7=-70.00 4190/7=-30.00 4281/7=-66.00 4282/7=-132.00 4291/7=-2.00"
+        Assert.Equal(sExpected, Post())
+        Assert.Equal(sExpected, Post(DBConnector.YesNoType.No))
         Assert.Empty(Shown())
     End Sub
 
