@@ -279,7 +279,9 @@ Partial Public Class clsGeneralLedger
 
                         dblFORCurVal = dblFORCurVal * -1
 
-                        strKey = "TRADE_DEBTORS." & lDebtorTrdeAccountID & "." & lDebtorTrdeLocationID & "." & lForeignTrade_CurrencyID
+                        ' This key has no currency field, so the offset becomes a separate
+                        ' operating-currency line.
+                        strKey = "TRADE_DEBTORS." & lDebtorTrdeAccountID & "." & lDebtorTrdeLocationID
 
                         dblAmount = Val(typAccountTable.Item(strKey)) + dblFORCurVal
 

@@ -65,9 +65,10 @@ Public Class CashReceiptTests
 
         Dim lines = Host.GetDistributionDetail_CashReceipt(5, 6, 7, r)
 
-        ' The bank runs in the operating currency: 100 / 0.8 = 125. 100 / 0.8 - 100 / 1 = 25 realised.
-        Assert.Equal("1000/7=125.00 1120/9=-125.00 6950/7=25.00", Posted(lines))
-        Assert.Equal((3L, 0.8D), lines.Where(Function(l) l.GL_AccountID = 1120).Select(Function(l) (l.CurrencyID, l.ExchangeRate)).Single())
+        ' The bank runs in the operating currency: 100 / 0.8 = 125. 100 / 0.8 - 100 / 1 = 25 realised,
+        ' offset on the debtors account in the operating currency.
+        Assert.Equal("1000/7=125.00 1120/9=-100.00 1120/9=-25.00 6950/7=25.00", Posted(lines))
+        Assert.Equal({(-100D, 3L, 0.8D), (-25D, 0L, 0D)}, lines.Where(Function(l) l.GL_AccountID = 1120).Select(Function(l) (l.Amount, l.CurrencyID, l.ExchangeRate)).OrderBy(Function(t) t.Item1))
         Assert.Equal(0D, lines.Single(Function(l) l.GL_AccountID = 1000).ExchangeRate)
     End Sub
 
