@@ -494,10 +494,8 @@ Partial Public Class clsGeneralLedger
             ' GetDistribution_ConsignmentInvoice calls it only while _bInitialised is False.
             Initialise()
 
-            ' A credit is recognised only by the first line having NumField7 = 2. An
-            ' InvoiceLines array that exists but is empty makes the index throw, and the Catch
-            ' below then returns the empty array.
-            If typInvDetail.InvoiceLines IsNot Nothing AndAlso typInvDetail.InvoiceLines(0).NumField7 = 2 Then
+            ' A credit is recognised only by the first line having NumField7 = 2.
+            If typInvDetail.InvoiceLines IsNot Nothing AndAlso typInvDetail.InvoiceLines.Length > 0 AndAlso typInvDetail.InvoiceLines(0).NumField7 = 2 Then
 
                 Return GetDistribution_ConsignmentCredit(typInvDetail, lDocTypeID, lJournalHeaderID, lGL_PeriodID)
 

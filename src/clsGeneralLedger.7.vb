@@ -188,8 +188,16 @@ Partial Public Class clsGeneralLedger
                         Case 4
                             dsResult = GetServiceCreditGLAccounts(.NumField1, lDebtorCostCentreID)
                     End Select
+                    If dsResult Is Nothing Then
+                        Exit Try
+                    End If
 
                     lPartCostCentreID = GetWarehouseLocationID(.NumField3)
+                    If lPartCostCentreID = 0 Then
+                        Dim typWarehouse As cls_WMS_Warehouse = clsWarehouse.GetWarehouse(gtypConnection, .NumField3, False, False)
+                        gchlHandler.MLMsg_Handler("WMS_InvoiceDistribution_4", MsgBoxStyle.Exclamation, New String() {typWarehouse.Description, .TextField1, typInvDetail.InvoiceNo})
+                        Exit Try
+                    End If
 
                     For l = 0 To dsResult.Tables(0).Rows.Count - 1
                         With dsResult.Tables(0).Rows(l)

@@ -333,11 +333,11 @@ Partial Public Class clsGeneralLedger
                         ' distribution detail array construct
                         strDistLineID = "SERVICES" & "." & lGLAccountID & "." & lWhseArea
 
-                        ' With discount distribution on, the charge account is credited the full
-                        ' ChargeTotal and the extra charge discount account is debited DiscAmount;
-                        ' otherwise only the net is credited. For example, total 100 with discount
-                        ' 10 gives -100 and +10, or -90 alone.
-                        If _ynDistrDiscount = YesNoType.Yes And Val(.Item("DiscAmount")) <> 0 Then
+                        ' With discount distribution and extra charge discounts on, the charge
+                        ' account is credited the full ChargeTotal and the extra charge discount
+                        ' account is debited DiscAmount; otherwise only the net is credited. For
+                        ' example, total 100 with discount 10 gives -100 and +10, or -90 alone.
+                        If _ynDistrDiscount = YesNoType.Yes And _ynExtraChargeDiscount = YesNoType.Yes And Val(.Item("DiscAmount")) <> 0 Then
 
                             If Not dicDistDetail.ContainsKey(strDistLineID) Then
                                 dicDistDetail.Add(strDistLineID, 0)

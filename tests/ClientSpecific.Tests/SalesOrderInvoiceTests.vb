@@ -101,6 +101,11 @@ Public Class SalesOrderInvoiceTests
 
         Assert.Equal("1100/7=118.00 1300/12=-40.00 2200/7=-10.00 4500/12=-100.00 4900/7=10.00 4910/7=2.00 5100/12=40.00 5200/12=20.00 " &
                      "5210/12=-20.00 5300/12=-20.00", Post(10, 118))
+
+        ' With extra charge discounts off, the charge is credited net of its discount.
+        Exec("DELETE FROM DefaultValue WHERE Name = 'EXTRACHARGE_DISCOUNTS'")
+        Assert.Equal("1100/7=118.00 1300/12=-40.00 2200/7=-10.00 4500/12=-100.00 4900/7=10.00 5100/12=40.00 5200/12=20.00 " &
+                     "5210/12=-20.00 5300/12=-18.00", Post(10, 118, New ClientSpecific.clsGeneralLedger))
     End Sub
 
     <Fact>

@@ -46,11 +46,14 @@ Public Class WmsInvoiceTests
     End Sub
 
     <Fact>
-    Public Sub ConsolidatedInvoice_StopsOnAWarehouseWithoutLocationOrAnUnbalancedLine()
+    Public Sub Invoice_StopsOnAWarehouseWithoutLocationOrAnUnbalancedLine()
         Assert.Equal("", PostConsolidated(1, Line(3, 3, 3, 4, 44), Line(2, 2, 4, 3.5D, 38.5D)))
         Assert.Equal("", PostConsolidated(1, Line(3, 3, 3, 4, 45)))
+        Dim inv As New cls_FMS_InvoiceHeader With {.ID = 9, .InvoiceNo = "INV-9", .TextField1 = "CO-1", .CustID = 1, .NumField4 = 1, .NumField1 = 1, .NumField3 = 4, .TotalTax = 15.8D, .TotalAmount = 173.8D}
+        Assert.Equal("", Posted(Host.GetDistributionDetail_WMSInvoice(5, 6, 7, inv)))
 
-        Assert.Equal({"Exclamation WMS_InvoiceDistribution_4 Overflow, L2, INV-9", "Exclamation WMS_InvoiceDistribution_16 L3, INV-9"}, Shown())
+        Assert.Equal({"Exclamation WMS_InvoiceDistribution_4 Overflow, L2, INV-9", "Exclamation WMS_InvoiceDistribution_16 L3, INV-9",
+                      "Exclamation WMS_InvoiceDistribution_4 Overflow, CO-1, INV-9"}, Shown())
     End Sub
 
     <Fact>
