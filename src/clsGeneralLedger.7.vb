@@ -101,7 +101,8 @@ Partial Public Class clsGeneralLedger
                             Exit Try
                         End If
                         ' The values 1 to 4 choose which source document lookup maps the line's
-                        ' accounts.
+                        ' accounts; any other value finds no mapping.
+                        dsResult = Nothing
                         Select Case .InvoiceLines(lLoop).NumField7
                             Case 1
                                 dsResult = GetCustOrdGLAccounts(.InvoiceLines(lLoop).NumField1, lDebtorCostCentreID)

@@ -49,6 +49,8 @@ Public Class WmsInvoiceTests
     Public Sub Invoice_StopsOnAWarehouseWithoutLocationOrAnUnbalancedLine()
         Assert.Equal("", PostConsolidated(1, Line(3, 3, 3, 4, 44), Line(2, 2, 4, 3.5D, 38.5D)))
         Assert.Equal("", PostConsolidated(1, Line(3, 3, 3, 4, 45)))
+        ' A line of no known type has no mapping, and does not reuse the line before it.
+        Assert.Equal("", PostConsolidated(1, Line(3, 3, 3, 4, 44), Line(0, 3, 3, 4, 44)))
         Dim inv As New cls_FMS_InvoiceHeader With {.ID = 9, .InvoiceNo = "INV-9", .TextField1 = "CO-1", .CustID = 1, .NumField4 = 1, .NumField1 = 1, .NumField3 = 4, .TotalTax = 15.8D, .TotalAmount = 173.8D}
         Assert.Equal("", Posted(Host.GetDistributionDetail_WMSInvoice(5, 6, 7, inv)))
 
