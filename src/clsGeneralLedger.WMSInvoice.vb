@@ -15,36 +15,29 @@ Partial Public Class clsGeneralLedger
     Friend Function GetWMSInvoiceDistribution(ByRef typInvDetail As DBStructure.cls_FMS_InvoiceHeader, ByVal lDocTypeID As Long, ByVal lJournalHeaderID As Long, ByVal lGL_PeriodID As Long) As DBStructure.cls_FMS_DistributionDetail()
 
         Dim typAutoDist() As DBStructure.cls_FMS_DistributionDetail = Nothing
-        Dim typDistDetail As New DBStructure.cls_FMS_DistributionDetail
 
-        Dim lGLLocID As Long
+        Dim lDebtorsGLAccountID As Long
         Dim lGLAccountID As Long
-        Dim lInvGLLocID As Long
-        Dim lTradeDebtInvGLLocID As Long
+        Dim lTaxGLLocationID As Long
+        Dim lTradeDebtorsGLLocationID As Long
         Dim lLoc As Long
-        Dim lTaxGLLocID As Long
-        Dim lDebtGLLocID As Long
-        Dim sLineNarr As String
+        Dim lTaxGLAccountID As Long
+        Dim lCustGroupGLAccountID As Long
         Dim lLoop As Integer
         Dim l As Integer
-        Dim dAmount As Decimal
 
         Dim lDebtorCostCentreID As Long
-        Dim lTradeDebt_GLLocID As Long
-        Dim lTMP_TradeDebt_GLLocID As Long
+        Dim lTradeDebtorsGLAccountID As Long
+        Dim lCustGroupGLLocationID As Long
         Dim dTmp As Decimal
         Dim dTotal As Decimal
-        Dim dTaxAmount As Decimal
-        Dim lLocGroupID As Long
-        Dim oDebtor As DBStructure.cls_ARM_Debtor
-        Dim dsServiceCharge As DataSet = Nothing
-        Dim lServiceChargeGLLocationID As Long
+        Dim lCustomGroupID As Long
 
-        Dim htDistAmounts As New Dictionary(Of String, Decimal)
-        Dim lHashKey As String = ""
+        Dim dicDistAmounts As New Dictionary(Of String, Decimal)
+        Dim sHashKey As String = ""
         Dim dsResult As DataSet = Nothing
         Dim lPartCostCentreID As Long
-        Dim dsDefaultValue As New clsDefaultValueVar(gtypConnection, "DEBTOR")
+        Dim oDefaultVarDebtor As New clsDefaultValueVar(gtypConnection, "DEBTOR")
 
         Try
 
@@ -53,29 +46,29 @@ Partial Public Class clsGeneralLedger
 
             ' If either control account cannot be set, the method exits before the array is sized
             ' and returns Nothing rather than an empty array.
-            If SetTax_GLAccountID_GLLocationID(lTaxGLLocID, lInvGLLocID) = False Then
+            If SetTax_GLAccountID_GLLocationID(lTaxGLAccountID, lTaxGLLocationID) = False Then
                 Exit Try
             End If
 
-            If SetTradeDebtors_GLAccountID_GLLocationID(lTradeDebt_GLLocID, lTradeDebtInvGLLocID) = False Then
+            If SetTradeDebtors_GLAccountID_GLLocationID(lTradeDebtorsGLAccountID, lTradeDebtorsGLLocationID) = False Then
                 Exit Try
             End If
             ' Customer group trade debtor accounts apply only when this debtor default equals the
             ' Yes code. If the group gives zero for either ID, the standard trade debtor account
             ' and location are used.
-            If Val(dsDefaultValue.GetValue("TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.Value)) = DBStructure.clsYesNoVar.GetValue(gtypConnection, YesNoType.Yes, ReturnTypes.Code_Name) Then
-                lLocGroupID = clsDebtor.GetDebtor(typInvDetail.CustID, gtypConnection, True, False).CustomGroupID
-                SetTradeDebtors_ByCustGroup(lLocGroupID, lDebtGLLocID, lTMP_TradeDebt_GLLocID)
-                If lDebtGLLocID > 0 And lTMP_TradeDebt_GLLocID > 0 Then
-                    lGLLocID = lDebtGLLocID
-                    lLoc = lTMP_TradeDebt_GLLocID
+            If Val(oDefaultVarDebtor.GetValue("TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.Value)) = DBStructure.clsYesNoVar.GetValue(gtypConnection, YesNoType.Yes, ReturnTypes.Code_Name) Then
+                lCustomGroupID = clsDebtor.GetDebtor(typInvDetail.CustID, gtypConnection, True, False).CustomGroupID
+                SetTradeDebtors_ByCustGroup(lCustomGroupID, lCustGroupGLAccountID, lCustGroupGLLocationID)
+                If lCustGroupGLAccountID > 0 And lCustGroupGLLocationID > 0 Then
+                    lDebtorsGLAccountID = lCustGroupGLAccountID
+                    lLoc = lCustGroupGLLocationID
                 Else
-                    lGLLocID = lTradeDebt_GLLocID
-                    lLoc = lTradeDebtInvGLLocID
+                    lDebtorsGLAccountID = lTradeDebtorsGLAccountID
+                    lLoc = lTradeDebtorsGLLocationID
                 End If
             Else
-                lGLLocID = lTradeDebt_GLLocID
-                lLoc = lTradeDebtInvGLLocID
+                lDebtorsGLAccountID = lTradeDebtorsGLAccountID
+                lLoc = lTradeDebtorsGLLocationID
             End If
 
 
@@ -127,43 +120,43 @@ Partial Public Class clsGeneralLedger
                                 ' posting loop reads parts 1 and 2 back by splitting on the dot. A
                                 ' prefix must therefore never contain a dot. Lines with the same
                                 ' account and cost centre add into one total.
-                                lHashKey = "SERVICES." & lGLAccountID & "." & lPartCostCentreID
-                                If htDistAmounts.ContainsKey(lHashKey) = False Then
-                                    htDistAmounts.Add(lHashKey, 0)
+                                sHashKey = "SERVICES." & lGLAccountID & "." & lPartCostCentreID
+                                If dicDistAmounts.ContainsKey(sHashKey) = False Then
+                                    dicDistAmounts.Add(sHashKey, 0)
                                 End If
                                 ' Service and tax amounts are negated and the trade debtor amount
                                 ' is kept positive, so a balanced invoice sums to zero across all
                                 ' keys.
-                                dTmp = htDistAmounts.Item(lHashKey) + (CDec(.Item("LineTotal")) * -1)
+                                dTmp = dicDistAmounts.Item(sHashKey) + (CDec(.Item("LineTotal")) * -1)
 
-                                htDistAmounts.Item(lHashKey) = dTmp
+                                dicDistAmounts.Item(sHashKey) = dTmp
                             End With
                         Next
 
                         'VAT
-                        lHashKey = "TAX." & lTaxGLLocID & "." & lInvGLLocID
-                        If htDistAmounts.ContainsKey(lHashKey) = False Then
-                            htDistAmounts.Add(lHashKey, 0)
+                        sHashKey = "TAX." & lTaxGLAccountID & "." & lTaxGLLocationID
+                        If dicDistAmounts.ContainsKey(sHashKey) = False Then
+                            dicDistAmounts.Add(sHashKey, 0)
                         End If
                         ' The line's NumField3 is credited to tax and its Amount is debited to
                         ' trade debtors, so Amount must equal the line total plus tax for the
                         ' balance check to pass.
-                        dTmp = htDistAmounts.Item(lHashKey) + CDec(.InvoiceLines(lLoop).NumField3 * -1)
-                        htDistAmounts.Item(lHashKey) = dTmp
+                        dTmp = dicDistAmounts.Item(sHashKey) + CDec(.InvoiceLines(lLoop).NumField3 * -1)
+                        dicDistAmounts.Item(sHashKey) = dTmp
 
                         'Trade debt
-                        lHashKey = "TRADE_DEBTORS." & lGLLocID & "." & lLoc
-                        If htDistAmounts.ContainsKey(lHashKey) = False Then
-                            htDistAmounts.Add(lHashKey, 0)
+                        sHashKey = "TRADE_DEBTORS." & lDebtorsGLAccountID & "." & lLoc
+                        If dicDistAmounts.ContainsKey(sHashKey) = False Then
+                            dicDistAmounts.Add(sHashKey, 0)
                         End If
-                        dTmp = htDistAmounts.Item(lHashKey) + CDec(.InvoiceLines(lLoop).Amount)
-                        htDistAmounts.Item(lHashKey) = dTmp
+                        dTmp = dicDistAmounts.Item(sHashKey) + CDec(.InvoiceLines(lLoop).Amount)
+                        dicDistAmounts.Item(sHashKey) = dTmp
 
                         ' Reset before each summing pass, because the totals are recounted from
                         ' all keys every time.
                         dTotal = 0
-                        For Each sKey As String In htDistAmounts.Keys
-                            dTotal = dTotal + htDistAmounts.Item(sKey)
+                        For Each sKey As String In dicDistAmounts.Keys
+                            dTotal = dTotal + dicDistAmounts.Item(sKey)
                         Next
 
                         ' The check runs after each invoice line, over the running totals of all
@@ -203,38 +196,38 @@ Partial Public Class clsGeneralLedger
                     For l = 0 To dsResult.Tables(0).Rows.Count - 1
                         With dsResult.Tables(0).Rows(l)
                             lGLAccountID = .Item("GLAccountID")
-                            lHashKey = "SERVICES." & lGLAccountID & "." & lPartCostCentreID
-                            If htDistAmounts.ContainsKey(lHashKey) = False Then
-                                htDistAmounts.Add(lHashKey, 0)
+                            sHashKey = "SERVICES." & lGLAccountID & "." & lPartCostCentreID
+                            If dicDistAmounts.ContainsKey(sHashKey) = False Then
+                                dicDistAmounts.Add(sHashKey, 0)
                             End If
-                            dTmp = htDistAmounts.Item(lHashKey) + (CDec(.Item("LineTotal")) * -1)
-                            htDistAmounts.Item(lHashKey) = dTmp
+                            dTmp = dicDistAmounts.Item(sHashKey) + (CDec(.Item("LineTotal")) * -1)
+                            dicDistAmounts.Item(sHashKey) = dTmp
                         End With
                     Next
 
                     'VAT
-                    lHashKey = "TAX." & lTaxGLLocID & "." & lInvGLLocID
-                    If htDistAmounts.ContainsKey(lHashKey) = False Then
-                        htDistAmounts.Add(lHashKey, 0)
+                    sHashKey = "TAX." & lTaxGLAccountID & "." & lTaxGLLocationID
+                    If dicDistAmounts.ContainsKey(sHashKey) = False Then
+                        dicDistAmounts.Add(sHashKey, 0)
                     End If
                     ' This branch takes tax and amount from the invoice header totals rather than
                     ' from the lines.
-                    dTmp = htDistAmounts.Item(lHashKey) + (.TotalTax * -1)
-                    htDistAmounts.Item(lHashKey) = dTmp
+                    dTmp = dicDistAmounts.Item(sHashKey) + (.TotalTax * -1)
+                    dicDistAmounts.Item(sHashKey) = dTmp
 
                     'Trade debt
-                    lHashKey = "TRADE_DEBTORS." & lGLLocID & "." & lLoc
-                    If htDistAmounts.ContainsKey(lHashKey) = False Then
-                        htDistAmounts.Add(lHashKey, 0)
+                    sHashKey = "TRADE_DEBTORS." & lDebtorsGLAccountID & "." & lLoc
+                    If dicDistAmounts.ContainsKey(sHashKey) = False Then
+                        dicDistAmounts.Add(sHashKey, 0)
                     End If
-                    dTmp = htDistAmounts.Item(lHashKey) + .TotalAmount
-                    htDistAmounts.Item(lHashKey) = dTmp
+                    dTmp = dicDistAmounts.Item(sHashKey) + .TotalAmount
+                    dicDistAmounts.Item(sHashKey) = dTmp
 
                 End If
 
-                If IsNothing(htDistAmounts) = False Then
-                    For Each sKey As String In htDistAmounts.Keys
-                        dTmp = htDistAmounts.Item(sKey)
+                If IsNothing(dicDistAmounts) = False Then
+                    For Each sKey As String In dicDistAmounts.Keys
+                        dTmp = dicDistAmounts.Item(sKey)
                         ' Val turns the string parts back into IDs. A prefix with a dot in it
                         ' would shift these positions.
                         lGLAccountID = Val(Split(sKey, ".")(1))
@@ -534,7 +527,6 @@ Partial Public Class clsGeneralLedger
         Dim dsGeneral As DataSet
         Dim i As Integer
         Dim lGLAccountID As Long
-        Dim tblResult As New DataTable
 
         Try
 
@@ -556,7 +548,7 @@ Partial Public Class clsGeneralLedger
                         With dsGeneral.Tables(0).Rows(i)
                             lGLAccountID = .Item("GLAccountID")
                             If lGLAccountID = 0 Then
-                                Dim sParam As String = "", sGLAccNo As String = ""
+                                Dim sParam As String = ""
                                 sParam = gprmParam.GetParamID("SERVICE_CODE", SearchParam_Types.ID, .Item("ChargeTypeID"), SearchParam_SortByTypes.ID)
                                 gchlHandler.MLMsg_Handler("WMS_InvoiceDistribution_1", MsgBoxStyle.Exclamation, sParam)
                                 Return Nothing
