@@ -164,7 +164,7 @@ Partial Public Class clsGeneralLedger
         Dim bResult As Boolean = False
 
         Try
-            Dim typParam As New ManageParameters.cls_Param
+            Dim typParam As ManageParameters.cls_Param
 
             lGLAccountID = 0
             lGLLocationID = 0
@@ -456,11 +456,11 @@ Partial Public Class clsGeneralLedger
                         ' rate, yet they stay separate from same-account keys ending in ".0".
                         Dim strDetails() As String = strDistKey.Split("."c)
 
-                        ' Field 1 (account) goes into lLocationID and field 2 (location) into
-                        ' lAccountID. GetDistDetail therefore receives the key's location
-                        ' before its account, the same order the depreciation path uses.
-                        Dim lLocationID As Long = Val(strDetails(1))
-                        Dim lAccountID As Long = Val(strDetails(2))
+                        ' Field 1 is the account and field 2 the location. GetDistDetail
+                        ' receives the location before the account, as the depreciation path
+                        ' passes them.
+                        Dim lAccountID As Long = Val(strDetails(1))
+                        Dim lLocationID As Long = Val(strDetails(2))
                         If strDetails.Length > 3 Then
                             lCurrencyID = strDetails(3)
                         Else
@@ -468,7 +468,7 @@ Partial Public Class clsGeneralLedger
                         End If
 
                         ReDim Preserve typDistribution(typDistribution.Length)
-                        typDistribution(typDistribution.Length - 1) = GetDistDetail(dAmount, typCreditorPayments.PaymentDate, typCreditorPayments.ID, lDocTypeID, lAccountID, lLocationID, lJournalHeaderID, lGL_PeriodID, lCurrencyID)
+                        typDistribution(typDistribution.Length - 1) = GetDistDetail(dAmount, typCreditorPayments.PaymentDate, typCreditorPayments.ID, lDocTypeID, lLocationID, lAccountID, lJournalHeaderID, lGL_PeriodID, lCurrencyID)
 
                         ' Only lines with a currency carry the payment's exchange rate.
                         If lCurrencyID > 0 Then
@@ -509,7 +509,6 @@ Partial Public Class clsGeneralLedger
 
             'IF YOU CHANGE THE DISTRIBUTION DETAIL KEY STRING, YOU MUST CHANGE THE CODE FROM THE (For Each strDistKey In htAmount.Keys) PART OF THE FUNCTION DOWNWARDS
 
-            Dim iCount As Integer
             Dim strDistKey As String = ""
 
             If Not _bInitialised Then Initialise()
@@ -549,8 +548,6 @@ Partial Public Class clsGeneralLedger
                 Dim lAccountID As Long
                 Dim lLocationID As Long
 
-                iCount = 0
-
                 For Each strDistKey In htAmount.Keys
 
                     dAmount = Val(htAmount(strDistKey))
@@ -561,8 +558,6 @@ Partial Public Class clsGeneralLedger
                     lLocationID = Val(Split(strDistKey, ".")(2))
 
                     typDistribution.Add(GetDistDetail(dAmount, dteDeprDate, typDistributionDetail.AssetDeprID, lDocTypeID, lLocationID, lAccountID, lJournalHeaderID, lGL_PeriodID, 0))
-
-                    iCount += 1
 
                 Next
             End If
@@ -616,10 +611,10 @@ Partial Public Class clsGeneralLedger
             typSearch.GL_MatrixCodeID = _lAssetDeprDefaultID
 
             typSearch.GLMatrixTableTypeID_1 = 0
-            typSearch.GLMatrixTableTypeID_1 = 0
-            typSearch.GLMatrixTableTypeID_1 = 0
-            typSearch.GLMatrixTableTypeID_1 = 0
-            typSearch.GLMatrixTableTypeID_1 = 0
+            typSearch.GLMatrixTableTypeID_2 = 0
+            typSearch.GLMatrixTableTypeID_3 = 0
+            typSearch.GLMatrixTableTypeID_4 = 0
+            typSearch.GLMatrixTableTypeID_5 = 0
 
             typSearch.GL_MatrixTableID_1 = 0
             typSearch.GL_MatrixTableID_2 = 0
