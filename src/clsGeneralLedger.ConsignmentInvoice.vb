@@ -27,12 +27,11 @@ Partial Public Class clsGeneralLedger
 
         ' An empty array. Every stop before entries are added returns it, so callers get no
         ' entries rather than Nothing.
-        Dim lReturnArr(-1) As cls_FMS_DistributionDetail
+        Dim typReturnArr(-1) As cls_FMS_DistributionDetail
 
         Try
 
             Dim dicDistributionDetail As New Dictionary(Of String, Decimal)
-            Dim clsMatrixSearchResults As New cls_GL_MatrixSearch
             Dim lDebtorsGLAccountID As Long
             Dim lDebtorsGLLocationID As Long
             Dim lTradeDebtorsLocationID As Long
@@ -40,7 +39,6 @@ Partial Public Class clsGeneralLedger
             Dim lTradeDebtorsSpecificAccountID As Long
             Dim lTradeDebtorsAccountID As Long
             Dim typConsignment As cls_TMS_Consignment = New cls_TMS_Consignment
-            Dim typDistributionDetail As cls_FMS_DistributionDetail = New cls_FMS_DistributionDetail
 
             Dim lLocationID As Long
             Dim lDepotID As Long
@@ -82,13 +80,13 @@ Partial Public Class clsGeneralLedger
                         End If
                     Else
                         If Not SetTax_GLAccountID_GLLocationID(lTaxGLAccountID, lTaxGLLocationID) Then
-                            Return lReturnArr
+                            Return typReturnArr
                         End If
                     End If
                 End If
             Else
                 If Not SetTax_GLAccountID_GLLocationID(lTaxGLAccountID, lTaxGLLocationID) Then
-                    Return lReturnArr
+                    Return typReturnArr
                 End If
             End If
 
@@ -175,7 +173,7 @@ Partial Public Class clsGeneralLedger
                 ' never a partial one.
                 If .ConsolidateInv = YesNoType.Yes Then
 
-                    Dim lExChargeID As Long
+                    Dim lGLAccountID As Long
                     For i As Integer = 0 To .InvoiceLines.Length - 1
                         Select Case .InvoiceLines(i).NumField7
                             ' NumField7 tells line kinds apart: 3 is a minimum charge and 4 an
@@ -361,16 +359,16 @@ Partial Public Class clsGeneralLedger
                         For Each sDistKey As String In dicDistributionDetail.Keys
                             cValue = dicDistributionDetail(sDistKey)
                             ' Keys have the form "PREFIX.account.location". Part 1 becomes the
-                            ' account (held in lExChargeID) and part 2 the location. The
+                            ' account and part 2 the location. The
                             ' prefix only keeps SALES, TAX and TRADE_DEBTORS totals in
                             ' separate buckets and is dropped here.
-                            lExChargeID = Val(Split(sDistKey, ".")(1))
+                            lGLAccountID = Val(Split(sDistKey, ".")(1))
                             lLocationID = Val(Split(sDistKey, ".")(2))
 
-                            ReDim Preserve lReturnArr(lReturnArr.Length)
+                            ReDim Preserve typReturnArr(typReturnArr.Length)
                             ' GetDistDetail takes the location before the account; keep that
                             ' order when adding calls.
-                            lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(cValue, .DateField1, .ID, lDocTypeID, lLocationID, lExChargeID, lJournalHeaderID,
+                            typReturnArr(typReturnArr.Length - 1) = MyBase.GetDistDetail(cValue, .DateField1, .ID, lDocTypeID, lLocationID, lGLAccountID, lJournalHeaderID,
                                                                               lGL_PeriodID)
                         Next
                     End If
@@ -426,11 +424,11 @@ Partial Public Class clsGeneralLedger
 
                             For Each sDistKey As String In dicDistributionDetail.Keys
                                 cValue = dicDistributionDetail(sDistKey)
-                                Dim lExChargeID As Long = Val(Split(sDistKey, ".")(1))
+                                Dim lGLAccountID As Long = Val(Split(sDistKey, ".")(1))
                                 lLocationID = Val(Split(sDistKey, ".")(2))
 
-                                ReDim Preserve lReturnArr(lReturnArr.Length)
-                                lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(cValue, .DateField1, .ID, lDocTypeID, lLocationID, lExChargeID,
+                                ReDim Preserve typReturnArr(typReturnArr.Length)
+                                typReturnArr(typReturnArr.Length - 1) = MyBase.GetDistDetail(cValue, .DateField1, .ID, lDocTypeID, lLocationID, lGLAccountID,
                                                                                   lJournalHeaderID, lGL_PeriodID)
                             Next
                         End If
@@ -439,19 +437,19 @@ Partial Public Class clsGeneralLedger
                         ' Without fleet distribution the entries come from the invoice header
                         ' totals (SubTotal, TotalTax, TotalExtras) and the consignment's extra
                         ' charge lines, and there is no balance check on this path.
-                        ReDim Preserve lReturnArr(lReturnArr.Length)
-                        lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(.SubTotal * -1D, .DateField1, .ID, lDocTypeID, lLocationID, lAccountID,
+                        ReDim Preserve typReturnArr(typReturnArr.Length)
+                        typReturnArr(typReturnArr.Length - 1) = MyBase.GetDistDetail(.SubTotal * -1D, .DateField1, .ID, lDocTypeID, lLocationID, lAccountID,
                                                                                      lJournalHeaderID, lGL_PeriodID)
                         'Now add Costs to Distribution detail
                         GetDistribution_ConsignmentExtraCharges(typConsignment, lLocationID, lAccountID, dicDistributionDetail)
                         For Each sDistKey As String In dicDistributionDetail.Keys
-                            ReDim Preserve lReturnArr(lReturnArr.Length)
-                            lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(dicDistributionDetail(sDistKey), .DateField1, .ID, lDocTypeID, Val(Split(sDistKey, ".")(2)), Val(Split(sDistKey, ".")(1)), lJournalHeaderID, lGL_PeriodID)
+                            ReDim Preserve typReturnArr(typReturnArr.Length)
+                            typReturnArr(typReturnArr.Length - 1) = MyBase.GetDistDetail(dicDistributionDetail(sDistKey), .DateField1, .ID, lDocTypeID, Val(Split(sDistKey, ".")(2)), Val(Split(sDistKey, ".")(1)), lJournalHeaderID, lGL_PeriodID)
                         Next
 
                         'Tax
-                        ReDim Preserve lReturnArr(lReturnArr.Length)
-                        lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(.TotalTax * -1D, .DateField1, .ID, lDocTypeID, lTaxGLLocationID, lTaxGLAccountID,
+                        ReDim Preserve typReturnArr(typReturnArr.Length)
+                        typReturnArr(typReturnArr.Length - 1) = MyBase.GetDistDetail(.TotalTax * -1D, .DateField1, .ID, lDocTypeID, lTaxGLLocationID, lTaxGLAccountID,
                                                                           lJournalHeaderID, lGL_PeriodID)
 
 
@@ -461,8 +459,8 @@ Partial Public Class clsGeneralLedger
                         cValue = .SubTotal + .TotalExtras + .TotalTax
 
                         'Create Trade Debtor Detail
-                        ReDim Preserve lReturnArr(lReturnArr.Length)
-                        lReturnArr(lReturnArr.Length - 1) = MyBase.GetDistDetail(cValue, .DateField1, .ID, lDocTypeID, lDebtorsGLLocationID,
+                        ReDim Preserve typReturnArr(typReturnArr.Length)
+                        typReturnArr(typReturnArr.Length - 1) = MyBase.GetDistDetail(cValue, .DateField1, .ID, lDocTypeID, lDebtorsGLLocationID,
                                                                           lDebtorsGLAccountID, lJournalHeaderID, lGL_PeriodID)
                     End If
                 End If
@@ -472,7 +470,7 @@ Partial Public Class clsGeneralLedger
         Catch ex As Exception
             gchlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
-        Return lReturnArr
+        Return typReturnArr
 
     End Function
 
@@ -487,7 +485,7 @@ Partial Public Class clsGeneralLedger
                                                                 typInvDetail As cls_FMS_InvoiceHeader) _
                                                                 As cls_FMS_DistributionDetail()
 
-        Dim lReturnArr(-1) As cls_FMS_DistributionDetail
+        Dim typReturnArr(-1) As cls_FMS_DistributionDetail
 
         Try
             ' Initialise is called unconditionally here, whereas
@@ -508,7 +506,7 @@ Partial Public Class clsGeneralLedger
             gchlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
-        Return lReturnArr
+        Return typReturnArr
 
     End Function
 
