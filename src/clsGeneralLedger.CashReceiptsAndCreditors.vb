@@ -32,8 +32,8 @@ Partial Public Class clsGeneralLedger
         Dim lBankAccountID, lBankLocationID As Long
 
         Dim lReceiptWTaxGLAccountID, lReceiptWTaxGLLocationID As Long
-        Dim lDebtorTrdeAccountID As Long
-        Dim lDebtorTrdeLocationID As Long
+        Dim lDebtorTradeAccountID As Long
+        Dim lDebtorTradeLocationID As Long
         Dim lForeignCurrencyRealisedLoss_AccountID As Long
         Dim lForeignCurrencyRealisedLoss_LocationID As Long
 
@@ -80,41 +80,41 @@ Partial Public Class clsGeneralLedger
                 Exit Function
             End If
 
-            If Not SetTradeDebtors_GLAccountID_GLLocationID(lDebtorTrdeAccountID, lDebtorTrdeLocationID) Then Exit Function
+            If Not SetTradeDebtors_GLAccountID_GLLocationID(lDebtorTradeAccountID, lDebtorTradeLocationID) Then Exit Function
 
             ' When this is enabled, the customer group's trade debtors account may replace the
             ' default.
             If Val(oDefaultVarDebtor.GetValue("TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.Value)) = clsYesNoVar.GetValue(gtypConnection, YesNoType.Yes, ReturnTypes.String) Then
                 Dim typDebtor As cls_DB_Debtor
-                Dim lCreditorGroupID As Long
+                Dim lDebtorGroupID As Long
 
                 'Get the debtor group for the debtor
                 typDebtor = clsDebtor.GetDebtor(typCashReceipt.CustomerID, gtypConnection, True, False)
 
-                lCreditorGroupID = typDebtor.CustomGroupID
+                lDebtorGroupID = typDebtor.CustomGroupID
 
-                Call SetTradeDebtors_ByCustGroup(lCreditorGroupID, lDebtor_GLAccountID, lDebtor_GLLocationID)
+                Call SetTradeDebtors_ByCustGroup(lDebtorGroupID, lDebtor_GLAccountID, lDebtor_GLLocationID)
 
                 ' The group account is used only when both its account and its location were
                 ' found; otherwise the default trade debtors account stays.
                 If lDebtor_GLAccountID > 0 And lDebtor_GLLocationID > 0 Then
-                    lDebtorTrdeAccountID = lDebtor_GLAccountID
-                    lDebtorTrdeLocationID = lDebtor_GLLocationID
+                    lDebtorTradeAccountID = lDebtor_GLAccountID
+                    lDebtorTradeLocationID = lDebtor_GLLocationID
                 End If
 
             End If
 
 
             'Get the withholding tax account and location
-            If clsModulesInstalled.IsModuleInst(15, gtypConnection, False) Then
-                ' The withholding tax account is resolved only when module 15 is installed.
+            If clsModulesInstalled.IsModuleInst(enumICSModules.Taxes, gtypConnection, False) Then
+                ' The withholding tax account is resolved only when the Taxes module is installed.
                 If SetCashReceipt_WTax_GLAccountID_GLLocationID(lReceiptWTaxGLAccountID, lReceiptWTaxGLLocationID) = False Then
                     Exit Function
                 End If
 
             End If
 
-            If clsModulesInstalled.IsModuleInst(20, gtypConnection, False) Then 'Forex Installed
+            If clsModulesInstalled.IsModuleInst(enumICSModules.Currencies, gtypConnection, False) Then 'Forex Installed
 
 
                 ' With Forex installed, a missing realised loss account aborts even receipts in
@@ -130,7 +130,7 @@ Partial Public Class clsGeneralLedger
 
                     ' This replaces any account chosen by customer group above, so a foreign
                     ' receipt always posts debtors to the currency's own account.
-                    If Not SetForeignTradeDebtors_GLAccountID_GLLocationID(typCashReceipt.CurrencyID, lDebtorTrdeAccountID, lDebtorTrdeLocationID) Then
+                    If Not SetForeignTradeDebtors_GLAccountID_GLLocationID(typCashReceipt.CurrencyID, lDebtorTradeAccountID, lDebtorTradeLocationID) Then
                         Exit Function
                     End If
 
@@ -196,7 +196,7 @@ Partial Public Class clsGeneralLedger
 
 
             'Total of all the customer accounts
-            strKey = "TRADE_DEBTORS." & lDebtorTrdeAccountID & "." & lDebtorTrdeLocationID & "." & lForeignTrade_CurrencyID
+            strKey = "TRADE_DEBTORS." & lDebtorTradeAccountID & "." & lDebtorTradeLocationID & "." & lForeignTrade_CurrencyID
             ' Debtors are reduced by the full receipt total in the receipt's own currency.
             dblAmount = Val(typAccountTable.Item(strKey)) - typCashReceipt.TotalAmount
             typAccountTable.Item(strKey) = dblAmount
@@ -211,7 +211,7 @@ Partial Public Class clsGeneralLedger
                 dblAmount = Val(typAccountTable.Item(strKey)) + typCashReceipt.UnAllocatedDiscount
                 typAccountTable.Item(strKey) = dblAmount
 
-                strKey = "TRADE_DEBTORS." & lDebtorTrdeAccountID & "." & lDebtorTrdeLocationID & "." & lForeignTrade_CurrencyID
+                strKey = "TRADE_DEBTORS." & lDebtorTradeAccountID & "." & lDebtorTradeLocationID & "." & lForeignTrade_CurrencyID
                 dblAmount = Val(typAccountTable.Item(strKey)) - typCashReceipt.UnAllocatedDiscount
                 typAccountTable.Item(strKey) = dblAmount
 
@@ -252,7 +252,7 @@ Partial Public Class clsGeneralLedger
 
 
                     'Total of all the customer accounts
-                    strKey = "TRADE_DEBTORS." & lDebtorTrdeAccountID & "." & lDebtorTrdeLocationID & "." & lForeignTrade_CurrencyID
+                    strKey = "TRADE_DEBTORS." & lDebtorTradeAccountID & "." & lDebtorTradeLocationID & "." & lForeignTrade_CurrencyID
                     ' Debtors are credited by the sum just posted to discount, adjustments and
                     ' withholding tax, which keeps each detail balanced.
                     dblAmount = Val(typAccountTable.Item(strKey)) - (dblDiscount + .WithholdingTaxAmount + dblAdjustments)
@@ -281,7 +281,7 @@ Partial Public Class clsGeneralLedger
 
                         ' This key has no currency field, so the offset becomes a separate
                         ' operating-currency line.
-                        strKey = "TRADE_DEBTORS." & lDebtorTrdeAccountID & "." & lDebtorTrdeLocationID
+                        strKey = "TRADE_DEBTORS." & lDebtorTradeAccountID & "." & lDebtorTradeLocationID
 
                         dblAmount = Val(typAccountTable.Item(strKey)) + dblFORCurVal
 
@@ -409,7 +409,7 @@ Partial Public Class clsGeneralLedger
         Try
             If Not _bInitialised Then Call Initialise()
 
-            Dim prmBasCat As New cls_Param
+            Dim prmBasCat As cls_Param
 
             prmBasCat = gprmParam.GetParamClass_Code("SUBCONTRACTOR_PAYMENT_GL_DISTRIBUTION", "DEFAULT")
 
@@ -621,7 +621,7 @@ Partial Public Class clsGeneralLedger
 
 #End Region
 
-#Region "Trade Creditor / By Credit Group / Fox Currency "
+#Region "Trade Creditor / By Credit Group / Foreign Currency "
 
     Public Overrides Function SetTradeCreditor_GLDetails(ByRef lGLAccountID As Long, _
                                                          ByRef lGLLocationID As Long) As Boolean
