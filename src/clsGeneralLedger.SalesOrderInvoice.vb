@@ -11,7 +11,7 @@ Partial Public Class clsGeneralLedger
     ''' </summary>
     Public Overrides Function GetDistributionDetail_SalesOrderInvoice(lDocTypeID As Long, lJournalHeaderID As Long, lGL_PeriodID As Long, typInvDetail As cls_FMS_InvoiceHeader) As cls_FMS_DistributionDetail()
 
-        Dim lDebtor_TaxGLAccountID, lDebtor_TaxGLLocationID, lSelectGLLocationID As Long
+        Dim lDebtor_TaxGLAccountID, lDebtor_TaxGLLocationID, lDebtorCostCentreID As Long
         Dim lSales_COGSFreightGLAccountID, lSales_COGSFreightGLLocationID As Long
         Dim lFreightProvisionGLAccountID, lFreightProvisionGLLocationID As Long
         Dim lTradeDebtors_GLAccountID, lTradeDebtors_GLLocationID As Long
@@ -20,7 +20,7 @@ Partial Public Class clsGeneralLedger
         Dim lStockSalesAccount, lCustGroupSalesAccount As Long
         Dim lSalesDiscGLAccount, lSalesDiscGLLocation, lSalesECDiscGLAccount, lSalesECDiscGLLocation As Long
         Dim tDistDetail() As cls_FMS_DistributionDetail = Nothing
-        Dim dblBatchAmount As Decimal
+        Dim decOnCostFreightTotal As Decimal
         Dim strDistLineID As String
         Dim iDistributionMethod As Long
         Dim eSalesDistMethod As eSalesInvoiceDistMethod
@@ -45,15 +45,14 @@ Partial Public Class clsGeneralLedger
 
             Initialise()
 
-            Dim tNewDistDetail_Sub As New cls_FMS_DistributionDetail
             Dim dicDistDetail As New Dictionary(Of String, Decimal)
             Dim rsExtraChargeGLAccount As DataSet = Nothing
             Dim strParams As String = ""
             Dim typDefaultValueVar As New clsDefaultValueVar(gtypConnection, "SALES_ORDER")
             Dim lGLAccountID_by_ProdType As Long = -1
             Dim tDebtorDefaults As New clsDefaultValueVar(gtypConnection, "DEBTOR")
-            Dim lGLAccountID_COGS_Sign As Boolean = False
-            Dim lGLAccountID_COGSLABOUR_VAR_Sign As Boolean = False
+            Dim bCOGSMatricesSet As Boolean = False
+            Dim bLabourMatricesSet As Boolean = False
             Dim tSalesOrder As New cls_SalesOrder
             Dim decAmount As Decimal
             Dim iCnt As Integer
@@ -62,7 +61,7 @@ Partial Public Class clsGeneralLedger
             Dim decSOLineDisc_All_Rate As Decimal
             Dim bForeignCurrencyAndRates As Boolean
             Dim decCostPrice As Decimal
-            Dim lWhseArea As Long
+            Dim lWhseLocationID As Long
             Dim typWarehouse As cls_WMS_Warehouse
             Dim sKeyArr() As String
             Dim decLabourAmount As Decimal
@@ -79,8 +78,8 @@ Partial Public Class clsGeneralLedger
 
             ' COGS postings need both the COGS and raw stock matrices. The labour split also needs
             ' the labour and variance matrices, so it never applies without COGS.
-            If _lSalesCogsMatrixID > 0 And _lSalesRawStockMatrixID > 0 Then lGLAccountID_COGS_Sign = True
-            If lGLAccountID_COGS_Sign = True And _lSalesLabourMatrixID > 0 And _lSalesLabourVarianceMatrixID > 0 Then lGLAccountID_COGSLABOUR_VAR_Sign = True
+            If _lSalesCogsMatrixID > 0 And _lSalesRawStockMatrixID > 0 Then bCOGSMatricesSet = True
+            If bCOGSMatricesSet = True And _lSalesLabourMatrixID > 0 And _lSalesLabourVarianceMatrixID > 0 Then bLabourMatricesSet = True
 
             ' These settings are cached in fields and read from the preferences only while still
             ' Uninitialised, so each is read once per instance.
@@ -237,15 +236,15 @@ Partial Public Class clsGeneralLedger
 
             ' Get the Cost Centre of the Customer
             ' We will NOT get the Cost Centre from the Supplier, regardless of the client pref.
-            lSelectGLLocationID = GetCustomerCostCentre(typInvDetail.CustID)
+            lDebtorCostCentreID = GetCustomerCostCentre(typInvDetail.CustID)
 
             With typInvDetail
 
                 ' This function gets the GL Location ID from the Warehouse
-                lWhseArea = GetWarehouseLocationID(.NumField3)
+                lWhseLocationID = GetWarehouseLocationID(.NumField3)
                 ' A warehouse without a GL location stops the invoice, since every sales, COGS and
                 ' labour line is keyed by that location.
-                If lWhseArea = 0 Then
+                If lWhseLocationID = 0 Then
                     typWarehouse = clsWarehouse.GetWarehouse(gtypConnection, .NumField3, False, False)
                     gchlHandler.MLMsg_Handler("WMS_InvoiceDistribution_4", MsgBoxStyle.Exclamation, New String() {typWarehouse.Description, .TextField1, typInvDetail.InvoiceNo})
                     ReDim tDistDetail(-1)
@@ -253,7 +252,7 @@ Partial Public Class clsGeneralLedger
                 End If
 
                 ' Get the set of extra charge GL Accounts associated with the Sales Order
-                rsExtraChargeGLAccount = GetExtraChargeGLAccounts(.NumField1, lSelectGLLocationID, dblBatchAmount, bForeignCurrencyAndRates)
+                rsExtraChargeGLAccount = GetExtraChargeGLAccounts(.NumField1, lDebtorCostCentreID, decOnCostFreightTotal, bForeignCurrencyAndRates)
 
                 ' Nothing here means GetExtraChargeGLAccounts has already reported an error.
                 If rsExtraChargeGLAccount Is Nothing Then
@@ -262,10 +261,10 @@ Partial Public Class clsGeneralLedger
                 End If
 
 
-                ' dblBatchAmount stays zero unless GetExtraChargeGLAccounts sets it. The freight
-                ' accounts are looked up only when there is freight to post, so a missing freight
-                ' account stops only invoices that carry freight.
-                If dblBatchAmount <> CDec(0.0) Then
+                ' decOnCostFreightTotal stays zero unless GetExtraChargeGLAccounts sets it. The
+                ' freight accounts are looked up only when there is freight to post, so a missing
+                ' freight account stops only invoices that carry freight.
+                If decOnCostFreightTotal <> CDec(0.0) Then
                     ' set sales freight charge to GL account/location
 
                     If Not Set_GLAccountID_GLLocationID(_lCOGSSalesFreightAccountMatrixID, lSales_COGSFreightGLAccountID, lSales_COGSFreightGLLocationID) Then
@@ -288,7 +287,7 @@ Partial Public Class clsGeneralLedger
                     End If
 
                     decAmount = dicDistDetail.Item(strDistLineID)
-                    decAmount = decAmount + dblBatchAmount
+                    decAmount = decAmount + decOnCostFreightTotal
                     dicDistDetail.Item(strDistLineID) = decAmount
 
                     strDistLineID = "ONCOST_FREIGHT" & "." & lFreightProvisionGLAccountID & "." & lFreightProvisionGLLocationID
@@ -300,7 +299,7 @@ Partial Public Class clsGeneralLedger
                     ' Freight is posted as an equal debit to COGS freight and credit to the
                     ' freight provision, so it adds nothing to the balance. For example, 50 gives
                     ' +50 and -50.
-                    decAmount = decAmount + dblBatchAmount * -1
+                    decAmount = decAmount + decOnCostFreightTotal * -1
                     dicDistDetail.Item(strDistLineID) = decAmount
 
                 End If
@@ -331,7 +330,7 @@ Partial Public Class clsGeneralLedger
                             lGLAccountID = .Item("GLAccountID")
                         End If
                         ' distribution detail array construct
-                        strDistLineID = "SERVICES" & "." & lGLAccountID & "." & lWhseArea
+                        strDistLineID = "SERVICES" & "." & lGLAccountID & "." & lWhseLocationID
 
                         ' With discount distribution and extra charge discounts on, the charge
                         ' account is credited the full ChargeTotal and the extra charge discount
@@ -448,7 +447,7 @@ Partial Public Class clsGeneralLedger
                             GoTo myExit
                         End If
 
-                        strDistLineID = "SERVICES" & "." & lGLAccountID & "." & lWhseArea
+                        strDistLineID = "SERVICES" & "." & lGLAccountID & "." & lWhseLocationID
 
                         ' On a foreign order the line amount comes from the local column, while
                         ' the discount is divided by the order's exchange rate. The discount test
@@ -508,7 +507,7 @@ Partial Public Class clsGeneralLedger
 
                         ' decLabourAmount is assigned only while this flag is set, which is why
                         ' the labour postings below test the same flag.
-                        If lGLAccountID_COGSLABOUR_VAR_Sign Then
+                        If bLabourMatricesSet Then
                             'Calculate the cost price by removing the labour element
                             decLabourAmount = CDec(.Item("LabourCost"))
                             decLabourAmount = decLabourAmount * decQtySOHq
@@ -521,7 +520,7 @@ Partial Public Class clsGeneralLedger
 
                         ' Nothing is posted to COGS when the cost is zero or when the COGS and raw
                         ' stock matrices are not both configured.
-                        If decCostPrice <> 0 And lGLAccountID_COGS_Sign Then
+                        If decCostPrice <> 0 And bCOGSMatricesSet Then
                             lGLAccountID_COGS = GetSalesProductTypeSOTypeAccount(_lSalesCogsMatrixID, .Item("ProductTypeID"), tSalesOrder.OrderTypeID, GetCustomerGroupID(typInvDetail.CustID))
                             lGLAccountID_RAW = GetSalesProductTypeSOTypeAccount(_lSalesRawStockMatrixID, .Item("ProductTypeID"), tSalesOrder.OrderTypeID, GetCustomerGroupID(typInvDetail.CustID))
 
@@ -555,7 +554,7 @@ Partial Public Class clsGeneralLedger
                                 GoTo myExit
                             End If
 
-                            strDistLineID = "SALES_COGS" & "." & lGLAccountID_COGS & "." & lWhseArea
+                            strDistLineID = "SALES_COGS" & "." & lGLAccountID_COGS & "." & lWhseLocationID
                             If Not dicDistDetail.ContainsKey(strDistLineID) Then
                                 dicDistDetail.Add(strDistLineID, 0)
                             End If
@@ -565,7 +564,7 @@ Partial Public Class clsGeneralLedger
                             dicDistDetail.Item(strDistLineID) += decCostPrice
 
                             'Raw stock
-                            strDistLineID = "SALES_COGS_RAW" & "." & lGLAccountID_RAW & "." & lWhseArea
+                            strDistLineID = "SALES_COGS_RAW" & "." & lGLAccountID_RAW & "." & lWhseLocationID
                             If Not dicDistDetail.ContainsKey(strDistLineID) Then
                                 dicDistDetail.Add(strDistLineID, 0)
                             End If
@@ -574,7 +573,7 @@ Partial Public Class clsGeneralLedger
                         End If
 
                         ' new lines for LABOUR Accounts
-                        If decLabourAmount <> 0 And lGLAccountID_COGS_Sign And lGLAccountID_COGSLABOUR_VAR_Sign Then
+                        If decLabourAmount <> 0 And bCOGSMatricesSet And bLabourMatricesSet Then
                             lGLAccountID_COGS_LABOUR = GetSalesProductTypeSOTypeAccount(_lSalesLabourMatrixID, .Item("ProductTypeID"), tSalesOrder.OrderTypeID, GetCustomerGroupID(typInvDetail.CustID))
                             lGLAccountID_COGS_LABOUR_VARIANCE = GetSalesProductTypeSOTypeAccount(_lSalesLabourVarianceMatrixID, .Item("ProductTypeID"), tSalesOrder.OrderTypeID, GetCustomerGroupID(typInvDetail.CustID))
 
@@ -607,7 +606,7 @@ Partial Public Class clsGeneralLedger
                                 GoTo myExit
                             End If
 
-                            strDistLineID = "SALES_COGS_LABOUR" & "." & lGLAccountID_COGS_LABOUR & "." & lWhseArea
+                            strDistLineID = "SALES_COGS_LABOUR" & "." & lGLAccountID_COGS_LABOUR & "." & lWhseLocationID
 
                             If Not dicDistDetail.ContainsKey(strDistLineID) Then
                                 dicDistDetail.Add(strDistLineID, 0)
@@ -618,7 +617,7 @@ Partial Public Class clsGeneralLedger
                             dicDistDetail.Item(strDistLineID) += decLabourAmount
 
                             ' COGS LABOUR VARIANCE
-                            strDistLineID = "SALES_COGS_LABOUR_VARIANCE" & "." & lGLAccountID_COGS_LABOUR_VARIANCE & "." & lWhseArea
+                            strDistLineID = "SALES_COGS_LABOUR_VARIANCE" & "." & lGLAccountID_COGS_LABOUR_VARIANCE & "." & lWhseLocationID
 
                             If Not dicDistDetail.ContainsKey(strDistLineID) Then
                                 dicDistDetail.Add(strDistLineID, 0)
@@ -686,7 +685,7 @@ Partial Public Class clsGeneralLedger
                     ' on the trade debtors key.
                     sKeyArr = strKeyDist.Split("."c)
                     lGLAccountID = Val(sKeyArr(1))
-                    lWhseArea = Val(sKeyArr(2))
+                    lWhseLocationID = Val(sKeyArr(2))
                     If sKeyArr.Length > 3 Then
                         lNewCurrencyID = Val(sKeyArr(3))
                     Else
@@ -696,7 +695,7 @@ Partial Public Class clsGeneralLedger
                     ' The array grows by one element for each dictionary entry.
                     ReDim Preserve tDistDetail(tDistDetail.Length)
 
-                    tDistDetail(tDistDetail.Length - 1) = MyBase.GetDistDetail(decAmount, typInvDetail.DateField1, typInvDetail.ID, lDocTypeID, lWhseArea, lGLAccountID, lJournalHeaderID, lGL_PeriodID, lNewCurrencyID)
+                    tDistDetail(tDistDetail.Length - 1) = MyBase.GetDistDetail(decAmount, typInvDetail.DateField1, typInvDetail.ID, lDocTypeID, lWhseLocationID, lGLAccountID, lJournalHeaderID, lGL_PeriodID, lNewCurrencyID)
 
                     ' The exchange rate is set only on currency-tagged lines.
                     If lNewCurrencyID > 0 Then
