@@ -26,14 +26,11 @@ Partial Public Class clsGeneralLedger
 
 		Dim lAccountID As Long = 0 'Initialise to No Account
 		Dim typGL_MatrixSearch As ClientSpecificInterface.cls_GL_MatrixSearch
-		Dim typConsignment As cls_TMS_Consignment
 
 		Dim lFreightTypeID As Long
 		Dim sMsg As String
 
 		Try
-			typConsignment = New cls_TMS_Consignment()
-
 			lFreightTypeID = clsConsignment.GetConsignment(lConsignmentID, gtypConnection, True).FreightTypeID
 
 			typGL_MatrixSearch = New ClientSpecificInterface.cls_GL_MatrixSearch()

@@ -317,7 +317,7 @@ Partial Public Class clsGeneralLedger
         End If
 
         Try
-            Dim prmGLMatrix As New ManageParameters.cls_Param
+            Dim prmGLMatrix As ManageParameters.cls_Param
             prmGLMatrix = GetParamClass("GL_MATRIX_NAME", lGLMatrixID)
 
             ' Later checks overwrite earlier ones, so if the same table type appears in several
@@ -433,7 +433,6 @@ Partial Public Class clsGeneralLedger
         Return lCustomerGroupID
     End Function 'GetCustomerGroupID
 
-    'This function is a new function.
     Private Function SetSalesDiscount_GLAccountID(ByRef lSalesDiscGLAccountID As Long, ByRef lSalesDiscGLLocationID As Long) As Boolean
 
         SetSalesDiscount_GLAccountID = False
@@ -445,10 +444,10 @@ Partial Public Class clsGeneralLedger
             With clsGLSearch
                 .GL_MatrixCodeID = _lSalesDiscountAcctCodeID
                 .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
+                .GLMatrixTableTypeID_2 = 0
+                .GLMatrixTableTypeID_3 = 0
+                .GLMatrixTableTypeID_4 = 0
+                .GLMatrixTableTypeID_5 = 0
                 .GL_MatrixTableID_1 = 0
                 .GL_MatrixTableID_2 = 0
                 .GL_MatrixTableID_3 = 0
@@ -470,7 +469,6 @@ Partial Public Class clsGeneralLedger
 
     End Function
 
-    'This function is a new function.
     Private Function SetSalesECDiscount_GLAccountID(ByRef lSalesDiscGLAccountID As Long, ByRef lSalesDiscGLLocationID As Long) As Boolean
 
         SetSalesECDiscount_GLAccountID = False
@@ -482,10 +480,10 @@ Partial Public Class clsGeneralLedger
             With clsGLSearch
                 .GL_MatrixCodeID = _lSalesECDiscountAcctCodeID
                 .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
+                .GLMatrixTableTypeID_2 = 0
+                .GLMatrixTableTypeID_3 = 0
+                .GLMatrixTableTypeID_4 = 0
+                .GLMatrixTableTypeID_5 = 0
                 .GL_MatrixTableID_1 = 0
                 .GL_MatrixTableID_2 = 0
                 .GL_MatrixTableID_3 = 0
@@ -507,7 +505,6 @@ Partial Public Class clsGeneralLedger
 
     End Function
 
-    'This function is a new function.
     Private Function Set_GLAccountID_GLLocationID(ByVal lMatrixCodeID As Long, ByRef lGLAccountID As Long, _
                 ByRef lGLLocationID As Long) As Boolean
 
@@ -550,7 +547,6 @@ Partial Public Class clsGeneralLedger
 
     End Function 'Set_GLAccountID_GLLocationID
 
-    'This function is a new function.
     Private Function SetSettlementDiscount_GLAccountID_GLLocationID(ByRef lSettlementDiscGLAccountID As Long, _
             ByRef lSettlementDiscGLLocationID As Long) As Boolean
 
@@ -564,10 +560,10 @@ Partial Public Class clsGeneralLedger
             With clsGLSearch
                 .GL_MatrixCodeID = _lSettlementDiscountAcctCodeID
                 .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
-                .GLMatrixTableTypeID_1 = 0
+                .GLMatrixTableTypeID_2 = 0
+                .GLMatrixTableTypeID_3 = 0
+                .GLMatrixTableTypeID_4 = 0
+                .GLMatrixTableTypeID_5 = 0
                 .GL_MatrixTableID_1 = 0
                 .GL_MatrixTableID_2 = 0
                 .GL_MatrixTableID_3 = 0
@@ -593,7 +589,6 @@ Partial Public Class clsGeneralLedger
 
     End Function 'SetSettlementDiscount_GLAccountID_GLLocationID
 
-    'This function is a new function.
     Private Function GetCustomerGroupDiscountAccount(ByVal lCustomerGroupID As Long, ByRef lGLAccountID As Long, _
                 ByRef lGLLocationID As Long) As Boolean
         GetCustomerGroupDiscountAccount = False
@@ -620,7 +615,6 @@ Partial Public Class clsGeneralLedger
 
     End Function
 
-    'This function is a new function.
     Private Function SetCashReceipt_WTax_GLAccountID_GLLocationID(ByRef lTaxGLAccountID As Long, _
             ByRef lTaxGLLocationID As Long) As Boolean
 
@@ -650,7 +644,6 @@ Partial Public Class clsGeneralLedger
 
     End Function
 
-    'This function is a new function.
     Private Function SetCashReceipt_Adjustments_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, _
             ByRef lGLLocationID As Long) As Boolean
 
@@ -693,7 +686,7 @@ Partial Public Class clsGeneralLedger
         Dim blnSuccess As Boolean = False
 
         Try
-            Dim prmParam As New ManageParameters.cls_Param
+            Dim prmParam As ManageParameters.cls_Param
 
             lGLAccountID = 0
             lGLLocationID = 0

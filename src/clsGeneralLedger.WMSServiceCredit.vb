@@ -26,7 +26,6 @@ Partial Public Class clsGeneralLedger
     ''' </summary>
     Private Function GetServiceCreditGLAccounts(ByVal lServiceCreditID As Long, ByVal lDebtorCostCentreID As Long) As DataSet
         Dim strSQLQuery As String = ""
-        Dim dtlTable As New DataTable
         Dim dsData As DataSet
         Dim dteErrorCheck As DBConnector.TrueFalseErrorType
 
@@ -58,7 +57,7 @@ Partial Public Class clsGeneralLedger
                             Dim strServiceCode As String = ""
                             ' The service code is fetched only to name the charge type in the
                             ' warning.
-                            strServiceCode = gprmParam.GetParamID("SERVICE_CODE", 1, .Item("ChargeTypeID"), SearchParam_SortByTypes.SortByCode)
+                            strServiceCode = gprmParam.GetParamID("SERVICE_CODE", SearchParam_Types.ID, .Item("ChargeTypeID"), SearchParam_SortByTypes.SortByCode)
 
 
                             gchlHandler.MLMsg_Handler("WMS_InvoiceDistribution_1", vbExclamation, {strServiceCode}) 'WMS_InvoiceDistribution_1=Accounts Charge Setup for movement type {0} is incomplete.
