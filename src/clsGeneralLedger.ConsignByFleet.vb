@@ -26,8 +26,8 @@ Partial Public Class clsGeneralLedger
             Dim lstFleetIDs As New List(Of Long)
 
             Dim intLineCounter As Integer
-            Dim lNewGLCostCentreID As Long
-            Dim decPercentageOffice, decPercentageDepot, decFleetPerc, decTotalPerc As Decimal
+            Dim lDepotGLCostCentreID As Long
+            Dim decPercentageOffice, decPercentageDepot, decFleetPerc, decTotalPosted As Decimal
             'Stores the account and the costcentre id
             Dim dicAccountCache As New Dictionary(Of String, Long)
 
@@ -43,11 +43,11 @@ Partial Public Class clsGeneralLedger
             End If
 
             'Get the depot of the consignment
-            lNewGLCostCentreID = GetDepot_GLCostCentreID(lDepotID)
+            lDepotGLCostCentreID = GetDepot_GLCostCentreID(lDepotID)
 
             ' A depot without a GL cost centre stops the distribution; the message shows the
             ' depot code.
-            If lNewGLCostCentreID < 1 Then
+            If lDepotGLCostCentreID < 1 Then
                 Dim typDepot As DBStructure.cls_TMS_Depot = clsTMS_Depot.GetTMS_Depot(lDepotID, gtypConnection, False)
                 gchlHandler.MLMsg_Handler("ConsignDistribution_7", MsgBoxStyle.Exclamation, typDepot.Code)
                 Return False
@@ -59,11 +59,11 @@ Partial Public Class clsGeneralLedger
             End If
 
             'Compile cost centres
-            If Not PopulateDistribByFleetExtraCharges(typConsignment, dicAccountCache, lSalesGLAccountID, lFuelLevyID, lGLLocationID, lNewGLCostCentreID, dicDistributionDetail, lstFleetCostCentres, lHeadOffice_GLCostCentreID, decPercentageOffice) Then
+            If Not PopulateDistribByFleetExtraCharges(typConsignment, dicAccountCache, lSalesGLAccountID, lFuelLevyID, lGLLocationID, lDepotGLCostCentreID, dicDistributionDetail, lstFleetCostCentres, lHeadOffice_GLCostCentreID, decPercentageOffice) Then
                 Return False
             End If
 
-            decTotalPerc = 0
+            decTotalPosted = 0
             decCNSubTotalLessMinimum = typConsignment.SubTotal
 
             ' This reads the extra-charge lines that PopulateDistribByFleetExtraCharges
@@ -83,11 +83,9 @@ Partial Public Class clsGeneralLedger
 
             'Depot portion
             decLineTotal = gcmlFunction.RoundNumber(decCNSubTotalLessMinimum * (decPercentageDepot / 100), -1)
-            ' decTotalPerc holds the sum of the rounded amounts posted so far, not
-            ' percentages.
-            decTotalPerc += decLineTotal
+            decTotalPosted += decLineTotal
 
-            lGLAccountID = GetGLAccountIDByAccount_CostCentre(lSalesAccountID, lNewGLCostCentreID, dicAccountCache)
+            lGLAccountID = GetGLAccountIDByAccount_CostCentre(lSalesAccountID, lDepotGLCostCentreID, dicAccountCache)
             If lGLAccountID = 0 Then
                 Return False
             End If
@@ -103,7 +101,7 @@ Partial Public Class clsGeneralLedger
 
             'Head office
             decLineTotal = gcmlFunction.RoundNumber(decCNSubTotalLessMinimum * (decPercentageOffice / 100), -1)
-            decTotalPerc += decLineTotal
+            decTotalPosted += decLineTotal
 
             lGLAccountID = GetGLAccountIDByAccount_CostCentre(lSalesAccountID, lHeadOffice_GLCostCentreID, dicAccountCache)
             If lGLAccountID = 0 Then
@@ -125,7 +123,7 @@ Partial Public Class clsGeneralLedger
                 ' difference below.
                 decFleetPerc = (100 - decPercentageDepot - decPercentageOffice) / lstFleetCostCentres.Count
                 decLineTotal = gcmlFunction.RoundNumber(decCNSubTotalLessMinimum * (decFleetPerc / 100), -1)
-                decTotalPerc += decLineTotal
+                decTotalPosted += decLineTotal
 
                 lGLAccountID = GetGLAccountIDByAccount_CostCentre(lSalesAccountID, lstFleetCostCentres(intLineCounter), dicAccountCache)
                 If lGLAccountID = 0 Then
@@ -140,9 +138,9 @@ Partial Public Class clsGeneralLedger
             Next
 
             'We compare the total against the dist detail and if different will use the head office cost centre
-            If decTotalPerc <> decCNSubTotalLessMinimum Then
+            If decTotalPosted <> decCNSubTotalLessMinimum Then
 
-                decLineTotal = gcmlFunction.RoundNumber(decCNSubTotalLessMinimum - decTotalPerc, -1)
+                decLineTotal = gcmlFunction.RoundNumber(decCNSubTotalLessMinimum - decTotalPosted, -1)
                 lGLAccountID = GetGLAccountIDByAccount_CostCentre(lSalesAccountID, lHeadOffice_GLCostCentreID, dicAccountCache)
                 If lGLAccountID = 0 Then
                     Return False

@@ -28,7 +28,7 @@ Partial Public Class clsGeneralLedger
     ''' <summary>
     ''' This key matches the GL_MATRIX_NAME code "TAX". Purchase tax uses "TAX_PURCHASE" instead.
     ''' </summary>
-    Private Const _taxKey As String = "TAX"
+    Private Const sTAX As String = "TAX"
     Private Const sSERVICETAX As String = "SERVICETAX"
     Private Const sTRADE_DEBTORS As String = "TRADE_DEBTORS"
     Private Const sTRADE_DEBTORS_BYCUSTGROUP As String = "TRADE_DEBTORS_BY_CUSTGROUP"
@@ -115,7 +115,7 @@ Partial Public Class clsGeneralLedger
             ' if both preferences are Yes, only sales-by-freight-type is used.
             If Val(_typClientPref_DebtorInvDist.GetValue("USE_SALES_ACCT_BY_FREIGHT_TYPE", clsDefaultValueVar.EnumReturnValue.Value)) = Val(clsYesNoVar.GetValue(gtypConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.CODE)) Then
                 _bUseSalesAccountByFreightType = True
-                ' Set route type account to prevent both putome infringing on the other.
+                ' Clear the route type flag to prevent both options infringing on each other.
                 _bUseSalesAccountByRouteType = False
             End If
 
@@ -162,7 +162,7 @@ Partial Public Class clsGeneralLedger
                         _lSalesLocationID = CType(dstParam.Tables(0).Rows(lngCtr).Item("ID"), Long)
                     Case sDEFAULT_SALES_LOCATION
                         _lDefaultSalesLocationID = CType(dstParam.Tables(0).Rows(lngCtr).Item("ID"), Long)
-                    Case _taxKey
+                    Case sTAX
                         _lTaxAcctCodeID = CType(dstParam.Tables(0).Rows(lngCtr).Item("ID"), Long)
                     Case sSERVICETAX
                         _lServiceTaxAcctCodeID = CType(dstParam.Tables(0).Rows(lngCtr).Item("ID"), Long)

@@ -78,7 +78,7 @@ Partial Public Class clsGeneralLedger
     Private _lCustGroupDiscountCodeID As Long
     Private _lSalesDiscountAcctCodeID As Long 'Account Matrix Sales Discount Account
     Private _lSalesECDiscountAcctCodeID As Long 'Account Matrix Sales Quantity Discount Account
-    Private _lHeadOfficeCostCentreID As Long 'Account Matrix Head office cost centore (used in dist of special/extra charges)
+    Private _lHeadOfficeCostCentreID As Long 'Account Matrix Head office cost centre (used in dist of special/extra charges)
     Private _lDepotCostCentreID As Long 'Account Matrix depot cost centre (used in dist of special/extra charges)
     Private _lSuspenseAcctCodeID As Long 'Account Matrix Suspense
 

@@ -5,14 +5,14 @@
 Public Class clsPricing
     Inherits ClientSpecificInterface.clsPricing
 
-    Private _typConsigment As ClientSpecificInterface.clsConsignment
+    Private _typConsignment As ClientSpecificInterface.clsConsignment
 
     Public Overrides Property Consignment() As ClientSpecificInterface.clsConsignment
         Get
-            Return _typConsigment
+            Return _typConsignment
         End Get
         Set(ByVal value As ClientSpecificInterface.clsConsignment)
-            _typConsigment = value
+            _typConsignment = value
         End Set
     End Property
 
