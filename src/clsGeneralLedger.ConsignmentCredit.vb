@@ -394,7 +394,7 @@ Partial Public Class clsGeneralLedger
 
 	End Function
 
-#Region "Obsolete Code"
+#Region "Consignment Extra Charges"
 
 	''' <summary>
 	''' Adds an element to cls_FMS_DistributionDetail dictionary. 
